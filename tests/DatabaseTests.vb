@@ -16,6 +16,8 @@ Public Class StandIn
         Server.Start()
         Server.BeginOutputReadLine()
         WaitFor("SQL Server stand-in listening on 127.0.0.1:1433")
+        ' A failed Open before (the fallback test) leaves the pool failing at once for a while.
+        SqlClient.SqlConnection.ClearAllPools()
     End Sub
 
     Public Sub WaitFor(ByVal line As String)
