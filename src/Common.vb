@@ -137,6 +137,7 @@ Public Class Common
             ' directory. Only the first line is read.
             reader = IO.File.OpenText(AppDomain.CurrentDomain.BaseDirectory + "bms_conn.cfg")
             Dim strDSN As String = reader.ReadLine
+            reader.Close()
             ' The plain connection string is used by the database log target and by SendMail.
             m_DSN = ZpCryptography.DsnCrypto.Decrypt(strDSN, Common.DSN_DECRYPT_PASSWORD)
 
@@ -269,21 +270,22 @@ Public Class Common
                     EventLog.WriteEntry(m_EventLogName, message, eventLogType)
 
                 Case Common.LogTarget.Database
-                    Dim localConn As New SqlConnection(m_DSN)
-                    Dim localCommand As New SqlCommand
+                    Using localConn As New SqlConnection(m_DSN)
+                        Dim localCommand As New SqlCommand
 
-                    localConn.Open()
-                    localCommand.CommandType = CommandType.StoredProcedure
-                    localCommand.Connection = localConn
-                    localCommand.CommandText = "CreateEventLogEntry"
-                    ' This stores the EventLogEntryType number (Error 1, Warning 2,
-                    ' Information 4), not JournalEntryType, where Error is 3.
-                    localCommand.Parameters.Add(New SqlParameter("@TypeId", CInt(eventLogType)))
-                    localCommand.Parameters.Add(New SqlParameter("@Source", source))
-                    localCommand.Parameters.Add(New SqlParameter("@Computer", Environment.MachineName))
-                    localCommand.Parameters.Add(New SqlParameter("@EventDesc", message))
-                    localCommand.ExecuteNonQuery()
-                    localConn.Close()
+                        localConn.Open()
+                        localCommand.CommandType = CommandType.StoredProcedure
+                        localCommand.Connection = localConn
+                        localCommand.CommandText = "CreateEventLogEntry"
+                        ' This stores the EventLogEntryType number (Error 1, Warning 2,
+                        ' Information 4), not JournalEntryType, where Error is 3.
+                        localCommand.Parameters.Add(New SqlParameter("@TypeId", CInt(eventLogType)))
+                        localCommand.Parameters.Add(New SqlParameter("@Source", source))
+                        localCommand.Parameters.Add(New SqlParameter("@Computer", Environment.MachineName))
+                        localCommand.Parameters.Add(New SqlParameter("@EventDesc", message))
+                        localCommand.ExecuteNonQuery()
+                        localConn.Close()
+                    End Using
             End Select
         Catch ex As Exception
             ' All failures end here, so this overload never throws unless this write fails

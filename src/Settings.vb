@@ -74,6 +74,7 @@ Public Class Settings
             Dim reader As StreamReader
             reader = File.OpenText(AppDomain.CurrentDomain.BaseDirectory + "bms_conn.cfg")
             Dim strDSN As String = reader.ReadLine
+            reader.Close()
             Dim strDSNDecrypted As String = ZpCryptography.DsnCrypto.Decrypt(strDSN, DSN_DECRYPT_PASSWORD)
             Return strDSNDecrypted
         Catch ex As Exception
