@@ -75,8 +75,7 @@ Public Class Settings
             reader = File.OpenText(AppDomain.CurrentDomain.BaseDirectory + "bms_conn.cfg")
             Dim strDSN As String = reader.ReadLine
             reader.Close()
-            Dim strDSNDecrypted As String = ZpCryptography.DsnCrypto.Decrypt(strDSN, DSN_DECRYPT_PASSWORD)
-            Return strDSNDecrypted
+            Return ZpCryptography.DsnCrypto.Decrypt(strDSN, DSN_DECRYPT_PASSWORD)
         Catch ex As Exception
             Throw ex
         End Try
